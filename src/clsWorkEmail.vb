@@ -563,7 +563,7 @@ Public Class clsWorkEmail
 
         Dim DefaultBodyText As String = ""
         If Not IsNothing(ClassCurrent.CURRENT_MAIL_MESSAGE.Text) Then
-            ClassCurrent.CURRENT_MAIL_BODY_ALL = DefaultBodyText
+            ClassCurrent.CURRENT_MAIL_BODY_ALL = ClassCurrent.CURRENT_MAIL_MESSAGE.Text
         End If
 
         If Not IsNothing(ClassCurrent.CURRENT_MAIL_BODY_ALL) Then
@@ -626,7 +626,7 @@ Public Class clsWorkEmail
                 'remove all linefeeds
                 ClassCurrent.CURRENT_MAIL_BODY_ALL = ClassCurrent.CURRENT_MAIL_BODY_ALL.Replace(vbLf, "")
 
-                Dim oLines() As String = ClassCurrent.CURRENT_MAIL_BODY_ALL.Split(Environment.NewLine)
+                Dim oLines() As String = ClassCurrent.CURRENT_MAIL_BODY_ALL.Split(vbCr)
 
                 Dim iLinecounter As Integer = 0
                 Dim iMaxLengthCounter As Integer = 0
@@ -918,6 +918,7 @@ Public Class clsWorkEmail
     End Function
     Private Function EMAIL_DELETE(del As Boolean)
         If del = True And ClassCurrent.MessageError = False Then
+            _limilab.InitIMAP(ClassCurrent.MAIL_SERVER, ClassCurrent.MAIL_PORT, ClassCurrent.MAIL_USER, ClassCurrent.MAIL_USER_PW, ClassCurrent.MAIL_INBOX_NAME)
             _limilab.DeleteMessageByUID(ClassCurrent.CURRENT_MAIL_MESSAGE_ID)
         Else
             If ClassCurrent.MessageError = True Then

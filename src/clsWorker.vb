@@ -42,7 +42,7 @@ Public Class clsWorker
 
 	Public Sub Debug_Local_Email()
 		Try
-
+			Start_WorkingProfiles(True)
 		Catch ex As Exception
 
 		End Try
@@ -157,8 +157,6 @@ Public Class clsWorker
 										' Local mode ignores POLL_TYPE and works a single file.
 										isemailfetchedover = True
 										Dim IMAPumd As Limilabs.Mail.IMail = New Limilabs.Mail.MailBuilder().CreateFromEmlFile(CURRENT_DEBUG_LOCAL_EMAIL)
-										Dim independndmsg As New Independentsoft.Email.Mime.Message(CURRENT_DEBUG_LOCAL_EMAIL)
-										CURRENT_WORKMAIL_LIST.Add(independndmsg)
 										CURRENT_WORKMAIL_LIST.Add(IMAPumd)
 									Else
 										Select Case CURRENT_POLL_TYPE
