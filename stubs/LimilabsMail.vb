@@ -46,9 +46,11 @@ Namespace Limilabs.Mail
 			End Get
 		End Property
 
+		''' <summary>The plain text body (else the HTML body), its lines ending in CR LF as in the mail itself.</summary>
 		Public ReadOnly Property Text As String Implements IMail.Text
 			Get
-				Return If(_Message.TextBody, _Message.HtmlBody)
+				Dim oText As String = If(_Message.TextBody, _Message.HtmlBody)
+				Return oText?.Replace(vbCrLf, vbLf).Replace(vbLf, vbCrLf)
 			End Get
 		End Property
 

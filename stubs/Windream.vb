@@ -21,8 +21,11 @@ Namespace WINDREAMLib
 			Return XElement.Load(Environment.GetEnvironmentVariable("WM_STORE"))
 		End Function
 
+		''' <summary>Line breaks in values are kept as character references, so they read back as written.</summary>
 		Public Sub Save(Root As XElement)
-			Root.Save(Environment.GetEnvironmentVariable("WM_STORE"))
+			Using oWriter = Xml.XmlWriter.Create(Environment.GetEnvironmentVariable("WM_STORE"), New Xml.XmlWriterSettings With {.Indent = True, .NewLineHandling = Xml.NewLineHandling.Entitize})
+				Root.Save(oWriter)
+			End Using
 		End Sub
 
 		Public Function Find(Root As XElement, Kind As String, Key As String, Name As String) As XElement

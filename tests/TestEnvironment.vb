@@ -15,13 +15,13 @@ Module TestEnvironment
 	Public Const StoreXml As String = "<windream server='wmtest'>
 		<index name='Status' type='1'/><index name='Bemerkung' type='1'/><index name='Anzahl' type='2'/>
 		<index name='Betrag' type='3'/><index name='Geprueft' type='4'/><index name='Datum' type='5'/>
-		<index name='Protokoll' type='4097'/><index name='Nummern' type='4098'/><index name='Werte' type='4099'/>
+		<index name='Protokoll' type='4097'/><index name='Nummern' type='4098'/><index name='Werte' type='4099'/><index name='Schlagworte' type='4097'/>
 		<objecttype name='Rechnung'><index name='Status'/><index name='Bemerkung'/><index name='Protokoll'/></objecttype>
 		<objecttype name='Annotation'/><objecttype name='Vertrag'><index name='Datum'/></objecttype>
 		<choicelist name='Status'><item>offen</item><item>Freigegeben</item></choicelist>
 		<document path='\Rechnungen\R1.pdf' objecttype='Rechnung'><value index='Status'>offen</value></document>
 		<document path='\Rechnungen\R2.pdf' objecttype='Rechnung' locked='true'/>
-		<document path='\Vertraege\V1.pdf' objecttype='Vertrag'/>
+		<document path='\Vertraege\V1.pdf' objecttype='Vertrag'><value index='Protokoll'><item>A</item></value></document>
 	</windream>"
 
 	''' <summary>Empties the tables, the inbox, the folders and the Firebird history; writes a new store.</summary>
