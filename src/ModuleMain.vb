@@ -4,7 +4,7 @@
 ''' </summary>
 Module ModuleMain
 	Sub Main(Args As String())
-		Dim oLogConfig As New Modules.Logging.LogConfig(My.Settings.LOG_PATH)
+		Dim oLogConfig As New Modules.Logging.LogConfig(My.Settings.LOG_PATH, My.Settings.LOG_DEBUG)
 		ClassCurrent.WM_DRIVE = My.Settings.WM_DRIVE
 		ClassCurrent.WM_CON_STRING = My.Settings.WM_CON_STRING
 		Dim oWorker As New clsWorker(oLogConfig, My.Settings.ConStr, My.Settings.POLL_PROFILEID, My.Settings.FB_DATASOURCE, My.Settings.FB_DATABASE,

@@ -45,11 +45,23 @@ Public Class clsDatabase
 
 	''' <summary>The second parameter is kept for the callers' form; it is not evaluated.</summary>
 	Public Function Execute_non_Query(SqlCommand As String, Unused As Boolean) As Boolean
+		Logger.Debug("Execute_non_Query: {0}", SqlCommand)
+		Return Execute(SqlCommand, Nothing)
+	End Function
+
+	Public Function Execute_Scalar(SqlCommand As String) As Object
+		Dim oResult As Object = Nothing
+		Execute(SqlCommand, oResult)
+		Return oResult
+	End Function
+
+	''' <summary>Runs the statement; Result is the first column of its first row.</summary>
+	Private Function Execute(SqlCommand As String, ByRef Result As Object) As Boolean
 		Try
 			Using oConnection As New Odbc.OdbcConnection(ConnectionString)
 				oConnection.Open()
 				Using oCommand As New Odbc.OdbcCommand(SqlCommand, oConnection)
-					oCommand.ExecuteNonQuery()
+					Result = oCommand.ExecuteScalar()
 				End Using
 			End Using
 			Return True
@@ -57,21 +69,6 @@ Public Class clsDatabase
 			Logger.Warn("Fehler bei SQL [{0}]", SqlCommand)
 			Logger.Error(ex)
 			Return False
-		End Try
-	End Function
-
-	Public Function Execute_Scalar(SqlCommand As String) As Object
-		Try
-			Using oConnection As New Odbc.OdbcConnection(ConnectionString)
-				oConnection.Open()
-				Using oCommand As New Odbc.OdbcCommand(SqlCommand, oConnection)
-					Return oCommand.ExecuteScalar()
-				End Using
-			End Using
-		Catch ex As Exception
-			Logger.Warn("Fehler bei SQL [{0}]", SqlCommand)
-			Logger.Error(ex)
-			Return Nothing
 		End Try
 	End Function
 End Class

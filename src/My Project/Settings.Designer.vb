@@ -92,6 +92,13 @@ Namespace My
 			End Get
 		End Property
 
+		<Global.System.Configuration.ApplicationScopedSettingAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("True")>
+		Public ReadOnly Property LOG_DEBUG() As Boolean
+			Get
+				Return CType(Me("LOG_DEBUG"), Boolean)
+			End Get
+		End Property
+
 		<Global.System.Configuration.ApplicationScopedSettingAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("60")>
 		Public ReadOnly Property PAUSE_SECONDS() As Integer
 			Get
