@@ -6,11 +6,11 @@ Public Class EmailStrings
     Public Const EMAIL_SUBJECT_TEXT As String = "<p>Der Betreff der Original-Email war: <em>{0}</em></p>"
     Public Const EMAIL_SUBJECT_REJECTED As String = "Beleg abgelehnt"
     Public Const EMAIL_SUBJECT_EXCEPTION As String = "Unbehandelte Ausnahme"
-    Public Const EMAIL_UNHANDLED_EXCEPTION As String = """
+    Public Const EMAIL_UNHANDLED_EXCEPTION As String = "
         <p>Beim Verarbeiten der Datei mit der Message ID '{0}' ist ein schwerer Fehler aufgetreten.</p>
         <p>Fehlerbeschreibung: {1}</p>
         <pre>{2}</pre>
-    """
+    "
 
     Public Const EMAIL_MISSINGPROPERTIES_1 As String = "<p>Die angehängte Datei entspricht nicht dem ZUGFeRD-Format: {0}</p>"
     Public Const EMAIL_MISSINGPROPERTIES_2 As String = "<p>Die folgenden Eigenschaften wurden als ERFORDERLICH eingestuft, wurden aber nicht gefunden:<p/>"

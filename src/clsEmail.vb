@@ -168,10 +168,10 @@ Public Class clsEmail
         Dim Recipeintlist() As String
         Try
             Logger.Debug("in Email_Send_Independentsoft..")
-            ' A trailing or doubled ";" yields empty entries, and each entry is handled as its own
-            ' recipient. For example, "a@x;b@y;" gives three entries, the last one empty.
+            ' Each entry is handled as its own recipient; the empty entries of a trailing or doubled
+            ' ";" are dropped. For example, "a@x;b@y;" gives two entries.
             If mailto.Contains(";") Then
-                Recipeintlist = mailto.Split(";")
+                Recipeintlist = mailto.Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries)
             Else
 
                 ReDim Preserve Recipeintlist(0)
@@ -207,9 +207,9 @@ Public Class clsEmail
                         If attment.ToLower.EndsWith("pdf") Then
                             MailBodyAttachment.ContentType = New Independentsoft.Email.Mime.ContentType("application", "pdf")
                         ElseIf attment.ToLower.EndsWith("jpg") Then
-                            MailBodyAttachment.ContentType = New Independentsoft.Email.Mime.ContentType("application", "jpg")
+                            MailBodyAttachment.ContentType = New Independentsoft.Email.Mime.ContentType("image", "jpeg")
                         ElseIf attment.ToLower.EndsWith("docx") Then
-                            MailBodyAttachment.ContentType = New Independentsoft.Email.Mime.ContentType("application", "MS-word")
+                            MailBodyAttachment.ContentType = New Independentsoft.Email.Mime.ContentType("application", "vnd.openxmlformats-officedocument.wordprocessingml.document")
                         End If
                         message.BodyParts.Add(MailBodyAttachment)
                     Else
@@ -226,7 +226,7 @@ Public Class clsEmail
 
 
                     Try
-                        client.Connect()
+                        If AUTH_TYPE <> "SSL" Then client.Connect()
                     Catch exception As Exception
                         Logger.Warn("clsEmail.Client.Connect: " & exception.Message)
                         errnow = True
@@ -239,7 +239,7 @@ Public Class clsEmail
                         Logger.Info("Authentification via SSL.")
                     ElseIf AUTH_TYPE = "TLS" Then
                         ' TLS upgrades the already open connection, while SSL is only flagged on
-                        ' the client here.
+                        ' the client here and connects below.
                         client.StartTls()
                         client.EnableSsl = False
                         Logger.Info("Authentification via TLS. SSL disabled")
@@ -249,7 +249,7 @@ Public Class clsEmail
                     End If
 
                     Try
-                        client.Connect()
+                        If AUTH_TYPE = "SSL" Then client.Connect()
 
                     Catch exception As Exception
                         Logger.Warn("clsEmail.Client.Connect: " & exception.Message)
@@ -295,9 +295,6 @@ Public Class clsEmail
                     Try
                         client.Send(message)
                         Logger.Info("Message to " & mailRecipeint & " has been send.")
-                        ' Each successful send clears errnow, so the result reflects the last
-                        ' recipient attempted, not all of them.
-                        errnow = False
                     Catch exception As Exception
                         Logger.Warn("clsEmail.Client.Send: " & exception.Message)
                         errnow = True

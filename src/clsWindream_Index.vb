@@ -186,6 +186,7 @@ Public Class clsWindream_Index
                     If aValues.Length = 1 And aValues(0) = "" Then
 
                         Logger.Warn("RunIndexing_Vektor: Indexwert ist leer/Nothing - Keine Nachindexierung")
+                        oDocument.unlock()
 
 
                     Else
@@ -300,7 +301,8 @@ Public Class clsWindream_Index
                                         Else
                                             ' A non-numeric element ends the call with False
                                             ' before SetVariableValue, so nothing of the array is
-                                            ' written.
+                                            ' written; the lock is released.
+                                            oDocument.unlock()
                                             Return False
                                         End If
 
@@ -385,6 +387,7 @@ Public Class clsWindream_Index
                     If aValues.Length = 1 And aValues(0) = "" Then
 
                         Logger.Debug("Indexwert ist leer/Nothing - Keine Indexierung")
+                        oDocument.unlock()
 
                     Else
 
@@ -404,6 +407,8 @@ Public Class clsWindream_Index
                             oDocument.Save()
                         Catch ex As Exception
                             ' A failed Save returns False before any index value is set.
+                            Logger.Error(ex)
+                            oDocument.unlock()
                             RunIndexing = False
                             Exit Function
                         End Try
@@ -810,10 +815,8 @@ Public Class clsWindream_Index
                                                     oIndexWert = IndexWert
 
                                                     Dim vekInt As String = oIndexWert.ToString()
-                                                    ' Dots are replaced by commas before CDate, so the
-                                                    ' text is read in that form under the current
-                                                    ' culture.
-                                                    vekVal(zaehlerVektor) = CDate(vekInt.Replace(".", ","))
+                                                    ' CDate reads the text in the current culture.
+                                                    vekVal(zaehlerVektor) = CDate(vekInt)
                                                     Logger.Debug("Konvertierter Wert: (" & CStr(zaehlerVektor) & ")" & vekVal(zaehlerVektor).ToString)
 
                                                     zaehlerVektor = zaehlerVektor + 1

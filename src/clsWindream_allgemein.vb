@@ -117,7 +117,7 @@ Public Class clsWindream_allgemein
         Try
             Dim intI As Integer, strAnnontation As String
             intI = 0
-            For count_ObjTyp = 0 To oDokumentTypen.Count
+            For count_ObjTyp = 0 To oDokumentTypen.Count - 1
                 strAnnontation = oDokumentTypen.Item(count_ObjTyp).aName
 
                 ' Types named "Annotation" are left out of the list.

@@ -72,7 +72,7 @@ Public Class clsWorkEmail
             ClassCurrent.CURRENT_MAIL_BODY_ANSWER1 = ""
             ClassCurrent.CURRENT_MAIL_BODY_Substr2 = ""
             ClassCurrent.CURRENT_MAIL_MESSAGE = MyEmailMessage
-            ClassCurrent.CURRENT_MAIL_SUBJECT = MyEmailMessage.Subject.ToUpper
+            ClassCurrent.CURRENT_MAIL_SUBJECT = MyEmailMessage.Subject?.ToUpper
 
             ClassCurrent.CURRENT_MAIL_MESSAGE_ID = MyEmailMessage.MessageID
             If IsNothing(ClassCurrent.CURRENT_MAIL_MESSAGE_ID) Then
@@ -111,9 +111,9 @@ Public Class clsWorkEmail
                     ClassCurrent.MessageError = False
 
                     If ClassCurrent.CURRENT_MAIL_SUBJECT.Contains("[PROCESSMANAGER]") Then 'New ProcessManager dedicated to Module 
-                        PROCESS_MANAGER_IN()
+                        Return PROCESS_MANAGER_IN()
                     Else
-                        If MyEmailMessage.Subject.Contains("[ADDI]") Then
+                        If MyEmailMessage.Subject?.Contains("[ADDI]") Then
                             'Part til deliver to earlier process...do something here...
                         Else
                             'COMMON_EMAIL_IN
@@ -128,7 +128,7 @@ Public Class clsWorkEmail
                                     Logger.Info("### Mail contained no Attachments!! ###")
 
                                     Dim oMessage As String = "<p>Ihre Email enthielt keine Dokumente.</p>"
-                                    Dim oMessageId As String = ClassCurrent.CURRENT_MAIL_MESSAGE.MessageID.Replace("<", "").Replace(">", "")
+                                    Dim oMessageId As String = ClassCurrent.CURRENT_MAIL_MESSAGE_ID
                                     AddToEmailQueueMSSQL(oMessageId, oMessage, "No Attachments", _EmailAccountID)
                                 End If
                                 Return True
@@ -157,7 +157,10 @@ Public Class clsWorkEmail
             ClassCurrent.CURRENT_MAIL_BODY_ANSWER1 = ""
             ClassCurrent.CURRENT_MAIL_BODY_Substr2 = ""
             ClassCurrent.CURRENT_MAIL_MESSAGE = MyEmailMessage
-            ClassCurrent.CURRENT_MAIL_SUBJECT = MyEmailMessage.Subject.ToUpper
+            ClassCurrent.CURRENT_MAIL_SUBJECT = MyEmailMessage.Subject?.ToUpper
+            ClassCurrent.CURRENT_MAIL_MESSAGE_ID = MyEmailMessage.MessageID
+            If String.IsNullOrEmpty(ClassCurrent.CURRENT_MAIL_MESSAGE_ID) Then ClassCurrent.CURRENT_MAIL_MESSAGE_ID = Guid.NewGuid.ToString()
+            ClassCurrent.CURRENT_MAIL_MESSAGE_ID = ClassCurrent.CURRENT_MAIL_MESSAGE_ID.Replace(">", "").Replace("<", "")
 
             'Get some infos
             For Each mailbox1 As MailBox In MyEmailMessage.From
@@ -193,9 +196,9 @@ Public Class clsWorkEmail
                     ClassCurrent.MessageError = False
 
                     If ClassCurrent.CURRENT_MAIL_SUBJECT.Contains("[PROCESSMANAGER]") Then 'New ProcessManager dedicated to Module 
-                        PROCESS_MANAGER_IN()
+                        Return PROCESS_MANAGER_IN()
                     Else
-                        If MyEmailMessage.Subject.Contains("[ADDI]") Then
+                        If MyEmailMessage.Subject?.Contains("[ADDI]") Then
                             'Part til deliver to earlier process...do something here...
                         Else
                             'COMMON_EMAIL_IN
@@ -210,7 +213,7 @@ Public Class clsWorkEmail
                                     Logger.Info("### Mail contained no Attachments!! ###")
                                     'Do Response for Reciever
                                     Dim oMessage As String = "<p>Ihre Email enthielt keine Dokumente.</p>"
-                                    Dim oMessageId As String = ClassCurrent.CURRENT_MAIL_MESSAGE.MessageID.Replace("<", "").Replace(">", "")
+                                    Dim oMessageId As String = ClassCurrent.CURRENT_MAIL_MESSAGE_ID
                                     AddToEmailQueueMSSQL(oMessageId, oMessage, "No Attachments", _EmailAccountID)
                                 End If
 
@@ -404,7 +407,7 @@ Public Class clsWorkEmail
 
                 If COPY2HDD(drPoll("COPY_2_HDD"), drPoll("PATH_ORIGINAL"), drPoll("PATH_EMAIL_ERRORS"), True) Then
                     If EXTRACT_ATTACHMENTS(drPoll("PATH_EMAIL_TEMP"), drPoll("PATH_EMAIL_ERRORS")) = True Then
-                        Return True
+                        Exit For
                     Else
                         Logger.Warn("!##Returning false from EXTRACT_ATTACHMENTS!##")
                         Return False
@@ -451,13 +454,13 @@ Public Class clsWorkEmail
             Next
 
             Dim read As Boolean = False
-            Dim oFilePath As String = Path.Combine(oTempPath, (ToFileName(ClassCurrent.CURRENT_MAIL_MESSAGE.Subject.Replace(" ", "")) & ".eml"))
+            Dim oFilePath As String = Path.Combine(oTempPath, (ToFileName(ClassCurrent.CURRENT_MAIL_MESSAGE.Subject?.Replace(" ", "")) & ".eml"))
 
             Dim counter_subj As Integer = 1
             If File.Exists(oFilePath) Then 'Dateiname muss einzigartig sein. Daher wird vorher geprüft ob es vorhanden ist.... Falls ja wird automatisch ein Counter vorangestellt um die Datei trotzdem verarbeiten zu können.
                 Do Until Not File.Exists(oFilePath)
                     counter_subj = counter_subj + 1
-                    oFilePath = Path.Combine(oTempPath, counter_subj & "_" & (ToFileName(ClassCurrent.CURRENT_MAIL_MESSAGE.Subject.Replace(" ", "")) & ".eml"))
+                    oFilePath = Path.Combine(oTempPath, counter_subj & "_" & (ToFileName(ClassCurrent.CURRENT_MAIL_MESSAGE.Subject?.Replace(" ", "")) & ".eml"))
                 Loop
             End If
             'Wait for file to be saved to temppath
@@ -508,9 +511,9 @@ Public Class clsWorkEmail
                 If Directory.Exists(pathOriginal) Then
                     Dim oFilepath As String = pathOriginal
                     If Not messageid Then
-                        oFilepath = oFilepath & "\" & ToFileName(ClassCurrent.CURRENT_MAIL_MESSAGE.Subject.Replace(" ", "")) & ".eml" 'Filename will be set with subject
+                        oFilepath = oFilepath & "\" & ToFileName(ClassCurrent.CURRENT_MAIL_MESSAGE.Subject?.Replace(" ", "")) & ".eml" 'Filename will be set with subject
                     Else
-                        oFilepath = oFilepath & "\" & ToFileName(ClassCurrent.CURRENT_MAIL_MESSAGE.MessageID) & ".eml" 'Filename will be set with the MessageID
+                        oFilepath = oFilepath & "\" & ToFileName(ClassCurrent.CURRENT_MAIL_MESSAGE.MessageID?.Replace("\", "")) & ".eml" 'Filename will be set with the MessageID
                     End If
 
                     'Remove invalidChars:
@@ -548,6 +551,7 @@ Public Class clsWorkEmail
                     End If
                 End If
             End If
+            Return True
         Catch ex As Exception
             Logger.Error(ex)
             Return False
@@ -701,7 +705,7 @@ Public Class clsWorkEmail
                     'save attachment(s) To asfolder
 
                     For Each aFile As Limilabs.Mail.MIME.MimeData In ClassCurrent.CURRENT_MAIL_MESSAGE.Attachments
-                        Dim oAttachmentFile As String = aFile.SafeFileName
+                        Dim oAttachmentFile As String = aFile.SafeFileName.ToLower
                         Dim fileExtensionGood As Boolean = False
 
                         If oAttachmentFile.EndsWith("pdf") Then
@@ -736,7 +740,7 @@ Public Class clsWorkEmail
                                 oFilename = aFile.SafeFileName
                             End If
 
-                            oAttachmentFileString = Path.Combine(ClassCurrent.PATH_TEMP, String.Format("{0}~{1}", ClassCurrent.CURRENT_MAIL_MESSAGE_ID, oFilename))
+                            oAttachmentFileString = Path.Combine(ClassCurrent.PATH_TEMP, String.Format("{0}~{1}", ToFileName(ClassCurrent.CURRENT_MAIL_MESSAGE_ID.Replace("\", "")), oFilename))
                             Logger.Debug(String.Format("oAttachmentFileString [{0}]", oAttachmentFileString))
 
                             If Not File.Exists(oAttachmentFileString) Then 'Dateiname muss einzigartig sein. Daher wird vorher geprüft ob es vorhanden ist.
@@ -843,7 +847,7 @@ Public Class clsWorkEmail
                 "(WORK_PROCESS,EMAIL_MSGID,EMAIL_SUBJECT,EMAIL_DATE,EMAIL_BODY,EMAIL_SUBSTRING1,EMAIL_SUBSTRING2,EMAIL_FROM,PROFILE_ID) " &
                 "VALUES " &
                 $"('{SqlEscape(ClassCurrent.CURRENT_MAIL_PROCESS_NAME)}'," &
-                $"'{SqlEscape(ClassCurrent.CURRENT_MAIL_MESSAGE.MessageID.Replace("<", "").Replace(">", ""))}'," &
+                $"'{SqlEscape(ClassCurrent.CURRENT_MAIL_MESSAGE_ID)}'," &
                 $"'{SqlEscape(ClassCurrent.CURRENT_MAIL_SUBJECT)}'," &
                 $"'{ClassCurrent.CURRENT_MAIL_MESSAGE.Date}'," &
                 $"'{SqlEscape(ClassCurrent.CURRENT_MAIL_BODY_ALL)}'," &

@@ -56,7 +56,7 @@ Namespace WINDREAMLib
 
 		Public Property aName As String
 		Public Property aObjectType As WMObject
-		''' <summary>True when the store marks the document as locked by another user.</summary>
+		''' <summary>True when the store marks the document as locked by another user, and from lock() to unlock().</summary>
 		Public ReadOnly Property aLocked As Boolean
 
 		Friend Shared Function Attribute(Root As XElement, Name As String) As WMObject
@@ -113,9 +113,11 @@ Namespace WINDREAMLib
 		End Function
 
 		Public Sub lock()
+			_aLocked = True
 		End Sub
 
 		Public Sub unlock()
+			_aLocked = False
 		End Sub
 
 		''' <summary>Writes the document's object type and index values to the store file.</summary>

@@ -94,4 +94,18 @@ Public Class WindreamTests
 		Assert.False(oIndex.RunIndexing_Vektor(oDocument, {"Nummern"}, {"1"}))
 		Assert.Null(StoreValue("\Rechnungen\R2.pdf", "Status"))
 	End Sub
+
+	<Fact>
+	Public Sub IndexingThatWritesNothing_ReleasesItsLock()
+		Dim oIndex As New clsWindream_Index(NewLog())
+		Dim oDocument = Document("\Vertraege\V1.pdf")
+
+		oIndex.RunIndexing_Vektor(oDocument, {"Nummern"}, {""})
+		oIndex.RunIndexing(oDocument, {"Status"}, {""}, "Rechnung")
+		Assert.False(oDocument.aLocked)
+
+		XElement.Parse(StoreXml.Replace("\Vertraege\V1.pdf", "\Vertraege\V2.pdf")).Save(StoreFile)
+		Assert.False(oIndex.RunIndexing(oDocument, {"Status"}, {"erledigt"}, "Rechnung"))
+		Assert.False(oDocument.aLocked)
+	End Sub
 End Class

@@ -33,7 +33,7 @@ Public Class WorkerTests
 		Dim oActive = AddProfile("Aktiv", oAccount)
 		Dim oChosen = AddProfile("Gewaehlt", oAccount, 0, 0)
 		AddProcess(oActive, "Attachment Sniffer")
-		AddProcess(oChosen, "ZugFeRD-Parser")
+		Sql("UPDATE TBEMLP_POLL_PROCESS SET COPY_2_HDD = 0 WHERE GUID = ?", AddProcess(oChosen, "ZugFeRD-Parser"))
 		Dim oMessageId = SendMail("Beleg", "Text", "beleg.pdf")
 
 		NewWorker(oChosen).Start_WorkingProfiles()
@@ -66,21 +66,23 @@ Public Class WorkerTests
 	<Fact>
 	Public Sub AttachmentMail_SavesMailAndDocumentsAndWritesHistory()
 		AddSniffer()
-		Dim oMessageId = SendMail("Rechnung Mai", "Im Anhang", "rechnung.pdf", "liste.xlsx", "notiz.txt")
+		Sql("UPDATE TBEMLP_POLL_PROCESS SET DELETE_MAIL = 1")
+		Dim oMessageId = SendMail("Rechnung Mai", "Im Anhang", "rechnung.pdf", "LISTE.XLSX", "notiz.txt")
 
 		NewWorker().Start_WorkingProfiles()
 
 		Assert.True(File.Exists(Path.Combine(Root, "original", oMessageId & ".eml")))
 		Assert.Equal("Inhalt von rechnung.pdf", File.ReadAllText(Path.Combine(Root, "temp", oMessageId & "~rechnung.pdf")))
-		Assert.True(File.Exists(Path.Combine(Root, "temp", oMessageId & "~liste.xlsx")))
+		Assert.True(File.Exists(Path.Combine(Root, "temp", oMessageId & "~LISTE.XLSX")))
 		Assert.False(File.Exists(Path.Combine(Root, "temp", oMessageId & "~notiz.txt")))
 		Dim oAttachments = Table("SELECT EMAIL_ATTMT, EMAIL_SUBJECT FROM TBEMLP_HISTORY_ATTACHMENT WHERE EMAIL_MSGID = ? ORDER BY EMAIL_ATTMT", oMessageId)
-		Assert.Equal({"liste.xlsx", "rechnung.pdf"}, oAttachments.Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+		Assert.Equal({"LISTE.XLSX", "rechnung.pdf"}, oAttachments.Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
 		Assert.Equal("Rechnung Mai", oAttachments.Rows(0)(1))
 		Assert.Equal(2, CInt(Firebird("SELECT COUNT(*) FROM TBEDM_EMAIL_PROFILER_HISTORY WHERE EMAIL_MSGID = '" & oMessageId & "'")))
 		Assert.Equal("RECHNUNG MAI", Sql("SELECT EMAIL_SUBJECT FROM TBEMLP_HISTORY WHERE EMAIL_MSGID = ?", oMessageId))
 		Assert.Equal(0, Sql("SELECT COUNT(*) FROM TBEMLP_EMAIL_OUT"))
 		Assert.Empty(Table("SELECT * FROM TBEMLP_POLL_PROFILES WHERE LAST_TICK IS NULL").Rows)
+		Assert.Empty(InboxIds())
 	End Sub
 
 	<Fact>
@@ -108,13 +110,16 @@ Public Class WorkerTests
 		ClassCurrent.CURRENT_PROFILE_GUID = oProfile
 		ClassCurrent.DT_POLL_PROCESS = Table("SELECT * FROM TBEMLP_POLL_PROCESS")
 		Dim oEml = Path.Combine(Root, "limi.eml")
-		NewMail("Limi", "Text", "a.docx").WriteTo(oEml)
+		Dim oMail = NewMail("Limi", "Text", "a.docx")
+		oMail.WriteTo(oEml)
 		Dim oWorkEmail As New clsWorkEmail(NewLog(), Settings.ConStr, "", "", "", "", False, 1)
 
 		Assert.True(oWorkEmail.WorkEmailMessageLimi(New Limilabs.Mail.MailBuilder().CreateFromEmlFile(oEml)))
 
-		Assert.Equal("a.docx", Sql("SELECT EMAIL_ATTMT FROM TBEMLP_HISTORY_ATTACHMENT"))
+		Assert.Equal("a.docx", Sql("SELECT EMAIL_ATTMT FROM TBEMLP_HISTORY_ATTACHMENT WHERE EMAIL_MSGID = ?", oMail.MessageId))
 		Assert.Equal(oProfile, Sql("SELECT PROFILE_ID FROM TBEMLP_HISTORY"))
+		Assert.True(oWorkEmail.WorkEmailMessageLimi(New Limilabs.Mail.MimeMail(NewMail("[PROCESSMANAGER] Info", "Text"))))
+		Assert.True(oWorkEmail.WorkEmailMessage(New Limilabs.Mail.MimeMail(NewMail("[PROCESSMANAGER] Info", "Text"))))
 	End Sub
 
 	<Fact>
