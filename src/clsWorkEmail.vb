@@ -513,7 +513,7 @@ Public Class clsWorkEmail
                     If Not messageid Then
                         oFilepath = oFilepath & "\" & ToFileName(ClassCurrent.CURRENT_MAIL_MESSAGE.Subject?.Replace(" ", "")) & ".eml" 'Filename will be set with subject
                     Else
-                        oFilepath = oFilepath & "\" & ToFileName(ClassCurrent.CURRENT_MAIL_MESSAGE.MessageID?.Replace("\", "")) & ".eml" 'Filename will be set with the MessageID
+                        oFilepath = oFilepath & "\" & ToFileName(ClassCurrent.CURRENT_MAIL_MESSAGE.MessageID) & ".eml" 'Filename will be set with the MessageID
                     End If
 
                     'Remove invalidChars:
@@ -740,7 +740,7 @@ Public Class clsWorkEmail
                                 oFilename = aFile.SafeFileName
                             End If
 
-                            oAttachmentFileString = Path.Combine(ClassCurrent.PATH_TEMP, String.Format("{0}~{1}", ToFileName(ClassCurrent.CURRENT_MAIL_MESSAGE_ID.Replace("\", "")), oFilename))
+                            oAttachmentFileString = Path.Combine(ClassCurrent.PATH_TEMP, String.Format("{0}~{1}", ToFileName(ClassCurrent.CURRENT_MAIL_MESSAGE_ID), oFilename))
                             Logger.Debug(String.Format("oAttachmentFileString [{0}]", oAttachmentFileString))
 
                             If Not File.Exists(oAttachmentFileString) Then 'Dateiname muss einzigartig sein. Daher wird vorher geprüft ob es vorhanden ist.
@@ -831,7 +831,7 @@ Public Class clsWorkEmail
         If pName Is Nothing Then
             Return String.Empty
         End If
-        Return String.Join("", pName.Split(Path.GetInvalidFileNameChars()))
+        Return String.Join("", pName.Replace("\", "").Split(Path.GetInvalidFileNameChars()))
     End Function
 
     Private Shared Function SqlEscape(pValue As Object) As String
