@@ -32,7 +32,7 @@ Public Class clsEncryption
     Public Function EncryptData(ByVal plaintext As String) As String
 
         ' Convert the plaintext string to a byte array.  
-        Dim Transilluminator() As Byte = System.Text.Encoding.Unicode.GetBytes("<ENCRYPTION_PREFIX_PLACEHOLDER>" & plaintext)
+        Dim plaintextBytes() As Byte = System.Text.Encoding.Unicode.GetBytes("<ENCRYPTION_PREFIX_PLACEHOLDER>" & plaintext)
 
         ' Create the stream.  
         Dim ms As New System.IO.MemoryStream
@@ -42,7 +42,7 @@ Public Class clsEncryption
             System.Security.Cryptography.CryptoStreamMode.Write)
 
         ' Use the crypto stream to write the byte array to the stream.
-        encStream.Write(Transilluminator, 0, Transilluminator.Length)
+        encStream.Write(plaintextBytes, 0, plaintextBytes.Length)
         encStream.FlushFinalBlock()
 
         ' Convert the encrypted stream to a printable string. 
@@ -52,10 +52,10 @@ Public Class clsEncryption
 
     Public Function DecryptData(ByVal encryptedtext As String) As String
 
-        Dim DeTransilluminator() As Byte
+        Dim encryptedBytes() As Byte
         Try
             ' Convert the encrypted text string to a byte array.  
-            DeTransilluminator = Convert.FromBase64String(encryptedtext)
+            encryptedBytes = Convert.FromBase64String(encryptedtext)
 
             ' Create the stream.  
             Dim ms As New System.IO.MemoryStream
@@ -65,7 +65,7 @@ Public Class clsEncryption
                 System.Security.Cryptography.CryptoStreamMode.Write)
 
             ' Use the crypto stream to write the byte array to the stream.
-            decStream.Write(DeTransilluminator, 0, DeTransilluminator.Length)
+            decStream.Write(encryptedBytes, 0, encryptedBytes.Length)
             decStream.FlushFinalBlock()
 
             Dim result As String = System.Text.Encoding.Unicode.GetString(ms.ToArray)
