@@ -94,13 +94,13 @@ Public Class clsWorker
 								' LAST_TICK is not updated.
 								If DT_POLL_PROCESS.Rows.Count = 0 Then
 									Logger.Info("No processes configured for this Email-Profile - " & qDTPOLLPROCESS)
-									GoTo NextProcessonn
+									GoTo NextProfile
 								End If
 								DT_STEPS = Nothing
 								DT_STEPS = _Database.Return_Datatable(String.Format("SELECT T.* FROM TBEMLP_POLL_STEPS T,TBEMLP_POLL_PROCESS T1  WHERE T.PROCESS_ID = T1.GUID AND T1.PROFILE_ID = {0} AND T1.ACTIVE = 1", CURRENT_PROFILE_GUID))
 							Else
 								Logger.Warn("DT_POLL_PROCESS is nothing")
-								GoTo NextProcessonn
+								GoTo NextProfile
 							End If
 
 							' MAIL_SERVER must start empty because fetching below is gated on it
@@ -114,12 +114,10 @@ Public Class clsWorker
 							Logger.Debug(String.Format("Working on profile: ({0}-{1}-{2}) ", POLL_PROFILE.Item("GUID"), POLL_PROFILE.Item("PROFILE_NAME"), CURRENT_POLL_TYPE))
 							CURRENT_EMAIL_GUID = POLL_PROFILE.Item("EMAIL_CONF_ID")
 
-							Dim DTFilteredEmailAccount = dtEmailacc
-
 							Dim expression As String = "GUID = " & CStr(CURRENT_EMAIL_GUID)
 							Logger.Debug("Expression Filter email: " & expression)
 							Logger.Debug("DT_TBDD_EMAIL.rowCount: " & CStr(dtEmailacc.Rows.Count))
-							Dim ResultFilter() As DataRow = DTFilteredEmailAccount.Select(expression)
+							Dim ResultFilter() As DataRow = dtEmailacc.Select(expression)
 							' Exactly one account row is required; none or duplicates fall to the
 							' warning below and skip LAST_TICK.
 							If ResultFilter.Length = 1 Then
@@ -156,8 +154,8 @@ Public Class clsWorker
 									If LocalEmail = True Then
 										' Local mode ignores POLL_TYPE and works a single file.
 										isemailfetchedover = True
-										Dim IMAPumd As Limilabs.Mail.IMail = New Limilabs.Mail.MailBuilder().CreateFromEmlFile(CURRENT_DEBUG_LOCAL_EMAIL)
-										CURRENT_WORKMAIL_LIST.Add(IMAPumd)
+										Dim oLocalMail As Limilabs.Mail.IMail = New Limilabs.Mail.MailBuilder().CreateFromEmlFile(CURRENT_DEBUG_LOCAL_EMAIL)
+										CURRENT_WORKMAIL_LIST.Add(oLocalMail)
 									Else
 										Select Case CURRENT_POLL_TYPE
 											Case "IMAP"
@@ -196,14 +194,14 @@ Public Class clsWorker
 							Else
 								Logger.Warn("For the Email-Profile ID " & CStr(CURRENT_EMAIL_GUID) & " no record could be found! Check wether Email-Profile is active!")
 							End If
-NextProcessonn:
+NextProfile:
 						Next
 						Try
 							' A failed delete is logged and the next file is still tried.
-							For Each templocu As String In TEMP_FILES
-								If IO.File.Exists(templocu) = True Then
+							For Each oTempFile As String In TEMP_FILES
+								If IO.File.Exists(oTempFile) = True Then
 									Try
-										IO.File.Delete(templocu)
+										IO.File.Delete(oTempFile)
 									Catch ex As Exception
 										Logger.Warn(String.Format("TempFileDelete - Could not delete the tempfile from TEMP_FILES: {0}", ex.Message))
 									End Try
