@@ -127,7 +127,7 @@ Public Class clsWorkEmail
                                 If CURRENT_ATTMT_COUNT = 0 Then
                                     Logger.Info("### Mail contained no Attachments!! ###")
 
-                                    Dim oMessage As String = "<p>Ihre Email enthielt keine Dokumente.</p>"
+                                    Dim oMessage As String = EmailStrings.EMAIL_NO_FERDS
                                     Dim oMessageId As String = ClassCurrent.CURRENT_MAIL_MESSAGE_ID
                                     AddToEmailQueueMSSQL(oMessageId, oMessage, "No Attachments", _EmailAccountID)
                                 End If
@@ -212,7 +212,7 @@ Public Class clsWorkEmail
                                 If CURRENT_ATTMT_COUNT = 0 Then
                                     Logger.Info("### Mail contained no Attachments!! ###")
                                     'Do Response for Reciever
-                                    Dim oMessage As String = "<p>Ihre Email enthielt keine Dokumente.</p>"
+                                    Dim oMessage As String = EmailStrings.EMAIL_NO_FERDS
                                     Dim oMessageId As String = ClassCurrent.CURRENT_MAIL_MESSAGE_ID
                                     AddToEmailQueueMSSQL(oMessageId, oMessage, "No Attachments", _EmailAccountID)
                                 End If
@@ -240,14 +240,12 @@ Public Class clsWorkEmail
             'Get missing infos
             Dim oMessageGuid As String = MessageId
             Dim oMailAddresses As String = ""
-            Dim oSubject As String = String.Format("{0} - {1}", My.Settings.PraefixSubject, "Beleg abgelehnt")
+            Dim oSubject As String = String.Format("{0} - {1}", My.Settings.PraefixSubject, EmailStrings.EMAIL_SUBJECT_REJECTED)
             Dim oUserAdded As String = "DDEmailProfiler"
             Dim oBodyText As String = BodyText.Replace("'", "''")
-            Dim oSubjectInfo As String = String.Format("<p>Der Betreff der Original-Email war: <em>{0}</em></p>", ClassCurrent.CURRENT_MAIL_SUBJECT).Replace("'", "''")
+            Dim oSubjectInfo As String = String.Format(EmailStrings.EMAIL_SUBJECT_TEXT, ClassCurrent.CURRENT_MAIL_SUBJECT).Replace("'", "''")
             Dim oReason As String = oBodyText + oSubjectInfo
-            Dim oBody As String = String.Format("<html><body style=''font-family:""Arial"";font-size:10.0pt''>Sehr geehrte Damen und Herren,<br/><br/> " & vbCrLf &
-                "        das Portal konnte die von Ihnen gesandte Email leider nicht verarbeiten! <br><br> Grund: {0}<p>Bitte prüfen Sie die Email und nehmen Sie bei Bedarf mit uns Kontakt auf.<p>    " & vbCrLf &
-                "        Vielen Dank für Ihr Verständnis.<br>Mit freundlichen Grüßen<br>Ihre IT-Abteilung</body></html>", oReason)
+            Dim oBody As String = String.Format(EmailStrings.EMAIL_WRAPPING_TEXT, oReason)
 
             'Get SenderAddress
             Dim FromAdress As String = ClassCurrent.CURRENT_MAIL_FROM
