@@ -238,7 +238,6 @@ Public Class clsWorkEmail
     Public Sub AddToEmailQueueMSSQL(MessageId As String, BodyText As String, SourceProcedure As String, pEmailAccountId As Integer)
         Try
             'Get missing infos
-            Dim oMessageGuid As String = MessageId
             Dim oMailAddresses As String = ""
             Dim oSubject As String = String.Format("{0} - {1}", My.Settings.PraefixSubject, EmailStrings.EMAIL_SUBJECT_REJECTED)
             Dim oUserAdded As String = "DDEmailProfiler"
@@ -306,10 +305,10 @@ Public Class clsWorkEmail
             Logger.Info(String.Format("PM-related message found....[{0}]", ClassCurrent.CURRENT_MAIL_MESSAGE.Subject))
             Logger.Debug(String.Format("PM-related message found....[{0}]", ClassCurrent.CURRENT_MAIL_MESSAGE.Subject))
 
-            Dim sResult As String = "PROCESS_NAME = 'ProcessManager'"
+            Dim sFilter As String = "PROCESS_NAME = 'ProcessManager'"
             Dim dt_Poll_Current As DataTable = ClassCurrent.DT_POLL_PROCESS
 
-            For Each drPoll As DataRow In dt_Poll_Current.Select(sResult)
+            For Each drPoll As DataRow In dt_Poll_Current.Select(sFilter)
 
                 'WM_REFERENCE_INDEX - Index to compare
                 Try
@@ -374,10 +373,10 @@ Public Class clsWorkEmail
             Logger.Info(String.Format("COMMON_EMAIL_IN...Subject [{0}]", ClassCurrent.CURRENT_MAIL_MESSAGE.Subject))
             Logger.Debug(String.Format("COMMON_EMAIL_IN...Subject [{0}]", ClassCurrent.CURRENT_MAIL_MESSAGE.Subject))
 
-            Dim sRes As String = "PROCESS_NAME = 'Attachment Sniffer' or PROCESS_NAME = 'ZugFeRD-Parser'"
+            Dim sFilter As String = "PROCESS_NAME = 'Attachment Sniffer' or PROCESS_NAME = 'ZugFeRD-Parser'"
 
             Dim dt_Poll_Current As DataTable = ClassCurrent.DT_POLL_PROCESS
-            For Each drPoll As DataRow In dt_Poll_Current.Select(sRes)
+            For Each drPoll As DataRow In dt_Poll_Current.Select(sFilter)
                 oDeleteMail = drPoll("DELETE_MAIL")
                 ClassCurrent.CURRENT_MAIL_PROCESS_NAME = drPoll("PROCESS_NAME")
 
@@ -563,7 +562,6 @@ Public Class clsWorkEmail
 
         Dim dt_RegexHTML As DataTable = _DB_MSSQL.Return_Datatable("SELECT * FROM TBDD_FUNCTION_REGEX WHERE UPPER(FUNCTION_NAME) IN (UPPER('EMAIL_PROFILER - RemoveHTMLText'),UPPER('EMAIL_PROFILER - RemoveHTMLText1'))")
 
-        Dim DefaultBodyText As String = ""
         If Not IsNothing(ClassCurrent.CURRENT_MAIL_MESSAGE.Text) Then
             ClassCurrent.CURRENT_MAIL_BODY_ALL = ClassCurrent.CURRENT_MAIL_MESSAGE.Text
         End If
