@@ -100,8 +100,6 @@ Public Class clsWindream_Index
             Dim Index_typeID As Object = oIndex.getVariableValue("dwAttrType")
             Dim Index_type As String
 
-            Dim intZaehler As Integer
-
             ' Index_typeID is a late-bound COM value, compared here against the Integer constants.
             Select Case Index_typeID
                 Case WMObjectVariableValueTypeString
@@ -656,7 +654,6 @@ Public Class clsWindream_Index
                                     Logger.Debug("VEKTORFELD: Vorbereiten des Arrays")
                                     Dim vekVal() As Object
                                     Dim anzahl_Werte As Integer = aValues.Length
-                                    Dim Vektor_String As String
 
                                     ' Only a Boolean vector (4100) with exactly one value in
                                     ' aValues takes this branch. Every other vector type, even
@@ -717,10 +714,7 @@ Public Class clsWindream_Index
                                                 ReDim vekVal(anzahl_Werte - 1)
                                                 Dim zaehlerVektor As Integer = 0
                                                 For Each IndexWert In aValues
-                                                    Dim oIndexWert
-                                                    oIndexWert = IndexWert
-
-                                                    vekVal(zaehlerVektor) = CStr(oIndexWert)
+                                                    vekVal(zaehlerVektor) = CStr(IndexWert)
                                                     Logger.Debug("Konvertierter Wert: (" & CStr(zaehlerVektor) & ")" & vekVal(zaehlerVektor).ToString)
                                                     zaehlerVektor = zaehlerVektor + 1
 
@@ -731,10 +725,7 @@ Public Class clsWindream_Index
                                                 ReDim vekVal(anzahl_Werte - 1)
                                                 Dim zaehlerVektor As Integer = 0
                                                 For Each IndexWert In aValues
-                                                    Dim oIndexWert
-                                                    oIndexWert = IndexWert
-
-                                                    vekVal(zaehlerVektor) = CStr(oIndexWert)
+                                                    vekVal(zaehlerVektor) = CStr(IndexWert)
                                                     Logger.Debug("Konvertierter Wert: (" & CStr(zaehlerVektor) & ")" & vekVal(zaehlerVektor).ToString)
 
                                                     zaehlerVektor = zaehlerVektor + 1
@@ -747,12 +738,9 @@ Public Class clsWindream_Index
                                                 ReDim vekVal(anzahl_Werte - 1)
                                                 Dim zaehlerVektor As Integer = 0
                                                 For Each IndexWert In aValues
-                                                    Dim oIndexWert
-                                                    oIndexWert = IndexWert
-
                                                     ' Spaces are not removed on this path, so "1 234"
                                                     ' throws while " 1234 " parses.
-                                                    vekVal(zaehlerVektor) = System.Convert.ToInt64(oIndexWert)
+                                                    vekVal(zaehlerVektor) = System.Convert.ToInt64(IndexWert)
 
                                                     zaehlerVektor = zaehlerVektor + 1
 
@@ -763,10 +751,7 @@ Public Class clsWindream_Index
                                                 ReDim vekVal(anzahl_Werte - 1)
                                                 Dim zaehlerVektor As Integer = 0
                                                 For Each IndexWert In aValues
-                                                    Dim oIndexWert
-                                                    oIndexWert = IndexWert
-
-                                                    Dim vekInt As String = oIndexWert.ToString.Replace(" ", "")
+                                                    Dim vekInt As String = IndexWert.ToString.Replace(" ", "")
                                                     vekVal(zaehlerVektor) = CInt(vekInt)
                                                     Logger.Debug("Konvertierter Wert: (" & CStr(zaehlerVektor) & ")" & vekVal(zaehlerVektor).ToString)
 
@@ -779,9 +764,7 @@ Public Class clsWindream_Index
                                                 ReDim vekVal(anzahl_Werte - 1)
                                                 Dim zaehlerVektor As Integer = 0
                                                 For Each IndexWert In aValues
-                                                    Dim oIndexWert
-                                                    oIndexWert = IndexWert
-                                                    Dim vekInt As String = CStr(oIndexWert)
+                                                    Dim vekInt As String = CStr(IndexWert)
                                                     vekInt = vekInt.ToString.Replace(" ", "")
                                                     vekVal(zaehlerVektor) = CDbl(vekInt.Replace(".", ","))
                                                     Logger.Debug("Konvertierter Wert: (" & CStr(zaehlerVektor) & ")" & vekVal(zaehlerVektor).ToString)
@@ -795,10 +778,7 @@ Public Class clsWindream_Index
                                                 ReDim vekVal(anzahl_Werte - 1)
                                                 Dim zaehlerVektor As Integer = 0
                                                 For Each IndexWert In aValues
-                                                    Dim oIndexWert
-                                                    oIndexWert = IndexWert
-
-                                                    Dim vekInt As String = oIndexWert.ToString()
+                                                    Dim vekInt As String = IndexWert.ToString()
                                                     vekVal(zaehlerVektor) = CBool(vekInt)
                                                     Logger.Debug("Konvertierter Wert: (" & CStr(zaehlerVektor) & ")" & vekVal(zaehlerVektor).ToString)
 
@@ -811,10 +791,7 @@ Public Class clsWindream_Index
                                                 ReDim vekVal(anzahl_Werte - 1)
                                                 Dim zaehlerVektor As Integer = 0
                                                 For Each IndexWert In aValues
-                                                    Dim oIndexWert
-                                                    oIndexWert = IndexWert
-
-                                                    Dim vekInt As String = oIndexWert.ToString()
+                                                    Dim vekInt As String = IndexWert.ToString()
                                                     ' CDate reads the text in the current culture.
                                                     vekVal(zaehlerVektor) = CDate(vekInt)
                                                     Logger.Debug("Konvertierter Wert: (" & CStr(zaehlerVektor) & ")" & vekVal(zaehlerVektor).ToString)
@@ -827,10 +804,7 @@ Public Class clsWindream_Index
                                                 ReDim vekVal(anzahl_Werte - 1)
                                                 Dim zaehlerVektor As Integer = 0
                                                 For Each IndexWert In aValues
-                                                    Dim oIndexWert
-                                                    oIndexWert = IndexWert
-
-                                                    vekVal(zaehlerVektor) = CStr(oIndexWert)
+                                                    vekVal(zaehlerVektor) = CStr(IndexWert)
                                                     Logger.Debug("Konvertierter Wert: (" & CStr(zaehlerVektor) & ")" & vekVal(zaehlerVektor).ToString)
                                                     zaehlerVektor = zaehlerVektor + 1
 
@@ -845,7 +819,6 @@ Public Class clsWindream_Index
                                     oDocument.SetVariableValue(element, vekVal)
                                     Logger.Info(String.Format("Vektor-Index '{0}' was written!", element))
                                     Logger.Info("")
-                                    Dim sTypeName As String = oDocument.aName
 
                                 End If
 
@@ -1112,8 +1085,7 @@ Public Class clsWindream_Index
         Try
             Dim indexValue As Object = Nothing
             Dim oDokument As WINDREAMLib.WMObject = Nothing
-            ' Entity 1 is the same value as WMEntityDocument.
-            oDokument = DirectCast(oWMSession.GetWMObjectByPath(1, _fullfilepath), WINDREAMLib.WMObject)
+            oDokument = oWMSession.GetWMObjectByPath(WMEntityDocument, _fullfilepath)
             indexValue = oDokument.GetVariableValue(_indexname)
             Return indexValue.ToString
 

@@ -143,7 +143,7 @@ Public Class clsWindream_allgemein
     ''' <remarks></remarks>
     Function GetIndicesByObjecttype(name As String) As String()
         Try
-            Dim ObjektTyp As WINDREAMLib.WMObject = DirectCast(oWMSession.GetWMObjectByName(WINDREAMLib.WMEntity.WMEntityObjectType, name), WINDREAMLib.WMObject)
+            Dim ObjektTyp As WINDREAMLib.WMObject = oWMSession.GetWMObjectByName(WINDREAMLib.WMEntity.WMEntityObjectType, name)
             Dim strArr As String()
             '#--> Get all relations of a certain type.
             Dim aWMObjectRelation As WINDREAMLib.WMObjectRelation = ObjektTyp.GetWMObjectRelationByName("TypeAttributes")
@@ -253,10 +253,8 @@ Public Class clsWindream_allgemein
     Function GetTypeOfIndexAsIntByName(indexname As String) As Integer
         Try
             Dim oIndex As Object
-            Dim oIntex As Object
             oIndex = oWMSession.GetWMObjectByName(WINDREAMLib.WMEntity.WMEntityAttribute, indexname)
-            oIntex = oIndex.getVariableValue("dwAttrType")
-            Return (oIntex)
+            Return oIndex.getVariableValue("dwAttrType")
         Catch ex As Exception
             ' Nothing becomes 0 here, so a failed lookup and a real type value 0 cannot be told
             ' apart.
