@@ -1,4 +1,4 @@
-''' <summary>Easy-approval answer mails worked into the windream stand-in (job 6 and its rules).</summary>
+''' <summary>Easy-approval answer mails worked into the windream stand-in.</summary>
 Public Class ApprovalTests
 	Private ReadOnly Profile As Integer
 

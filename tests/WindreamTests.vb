@@ -1,4 +1,4 @@
-''' <summary>The windream calls of clsWindream_allgemein and clsWindream_Index (jobs 8 and 9).</summary>
+''' <summary>The windream calls of clsWindream_allgemein and clsWindream_Index.</summary>
 Public Class WindreamTests
 	Public Sub New()
 		Reset()

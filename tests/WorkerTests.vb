@@ -1,4 +1,4 @@
-''' <summary>Polling passes of clsWorker and the mails clsWorkEmail works (jobs 1 to 5 and 10).</summary>
+''' <summary>Polling passes of clsWorker and the mails clsWorkEmail works.</summary>
 Public Class WorkerTests
 	Public Sub New()
 		Reset()
